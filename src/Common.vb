@@ -481,10 +481,10 @@ Public Class Common
         Dim bIsElevated As Boolean = False
 
         Try
-            Dim identity As Security.Principal.WindowsIdentity = Security.Principal.WindowsIdentity.GetCurrent()
-            Dim principal As Security.Principal.WindowsPrincipal = New Security.Principal.WindowsPrincipal(identity)
+            Dim identity As System.Security.Principal.WindowsIdentity = System.Security.Principal.WindowsIdentity.GetCurrent()
+            Dim principal As System.Security.Principal.WindowsPrincipal = New System.Security.Principal.WindowsPrincipal(identity)
             ' Under UAC this is True only in an elevated process.
-            bIsElevated = principal.IsInRole(Security.Principal.WindowsBuiltInRole.Administrator)
+            bIsElevated = principal.IsInRole(System.Security.Principal.WindowsBuiltInRole.Administrator)
         Catch ex As Exception
 
         End Try

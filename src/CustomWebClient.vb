@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Threading.Tasks
 Imports System.Timers
-Namespace GalvaRa
+Namespace GalvaRa.Networking
 Public Class CustomWebClient
     Inherits WebClient
 

@@ -1,0 +1,28 @@
+#!/usr/bin/env bash
+# Builds the solution and runs every test. Starts what the tests need and stops it afterwards:
+# Xvfb (when DISPLAY is unset), the SMTP server, the SQL Server stand-in, and stubs/bin on PATH.
+set -u
+cd "$(dirname "$0")"
+work=$(mktemp -d)
+pids=()
+stop() { [ ${#pids[@]} -eq 0 ] || kill "${pids[@]}" 2>/dev/null; wait 2>/dev/null; rm -rf "$work"; }
+trap stop EXIT
+
+wait_for_port() {
+  for _ in $(seq 100); do (echo >"/dev/tcp/127.0.0.1/$1") 2>/dev/null && return 0; sleep 0.1; done
+  echo "nothing answers on 127.0.0.1:$1" >&2; exit 1
+}
+
+if [ -z "${DISPLAY:-}" ]; then
+  Xvfb :87 -screen 0 1024x768x24 -nolisten tcp >"$work/xvfb.log" 2>&1 & pids+=($!)
+  export DISPLAY=:87
+  for _ in $(seq 100); do [ -e /tmp/.X11-unix/X87 ] && break; sleep 0.1; done
+fi
+
+export GALVARA_SMTP_PORT=${GALVARA_SMTP_PORT:-8025} GALVARA_SMTP_DIR="$work/mail"
+/usr/bin/python3 -m aiosmtpd -n -l "127.0.0.1:$GALVARA_SMTP_PORT" -c aiosmtpd.handlers.Mailbox "$GALVARA_SMTP_DIR" & pids+=($!)
+wait_for_port "$GALVARA_SMTP_PORT"
+
+export PATH="$PWD/stubs/bin:$PATH" GALVARA_NET_DIR="$work/net"
+
+dotnet test GalvaRa.sln
