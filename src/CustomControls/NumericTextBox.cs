@@ -141,7 +141,7 @@ namespace GalvaRa.CustomControls
                     mdblPreviousValue = mdblCurrentValue;
                     mdblCurrentValue = dblNewValue;
                 }
-                else if (dblNewValue != Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(Text))
+                if (dblNewValue != Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(Text))
                 {
                     Text = Microsoft.VisualBasic.CompilerServices.Conversions.ToString(dblNewValue);
                 }
