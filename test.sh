@@ -8,6 +8,7 @@ pids=()
 stop() { [ ${#pids[@]} -eq 0 ] || kill "${pids[@]}" 2>/dev/null; wait 2>/dev/null; rm -rf "$work"; }
 trap stop EXIT
 
+free_port() { python3 -c 'import socket; s = socket.socket(); s.bind(("127.0.0.1", 0)); print(s.getsockname()[1])'; }
 wait_for_port() {
   for _ in $(seq 100); do (echo >"/dev/tcp/127.0.0.1/$1") 2>/dev/null && return 0; sleep 0.1; done
   echo "nothing answers on 127.0.0.1:$1" >&2; exit 1
@@ -19,7 +20,7 @@ if [ -z "${DISPLAY:-}" ]; then
   for _ in $(seq 100); do [ -e /tmp/.X11-unix/X87 ] && break; sleep 0.1; done
 fi
 
-export GALVARA_SMTP_PORT=${GALVARA_SMTP_PORT:-8025} GALVARA_SMTP_DIR="$work/mail"
+export GALVARA_SMTP_PORT=$(free_port) GALVARA_SMTP_DIR="$work/mail"
 /usr/bin/python3 -m aiosmtpd -n -l "127.0.0.1:$GALVARA_SMTP_PORT" -c aiosmtpd.handlers.Mailbox "$GALVARA_SMTP_DIR" & pids+=($!)
 wait_for_port "$GALVARA_SMTP_PORT"
 
