@@ -24,6 +24,11 @@ export GALVARA_SMTP_PORT=$(free_port) GALVARA_SMTP_DIR="$work/mail"
 /usr/bin/python3 -m aiosmtpd -n -l "127.0.0.1:$GALVARA_SMTP_PORT" -c aiosmtpd.handlers.Mailbox "$GALVARA_SMTP_DIR" & pids+=($!)
 wait_for_port "$GALVARA_SMTP_PORT"
 
+sql_port=$(free_port)
+export GALVARA_SQL_SERVER="127.0.0.1,$sql_port"
+python3 stubs/sqlserver/tds_server.py "$sql_port" "$work/sqlserver.db" & pids+=($!)
+wait_for_port "$sql_port"
+
 export PATH="$PWD/stubs/bin:$PATH" GALVARA_NET_DIR="$work/net"
 
 dotnet test GalvaRa.sln
