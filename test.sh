@@ -31,4 +31,5 @@ wait_for_port "$sql_port"
 
 export PATH="$PWD/stubs/bin:$PATH" GALVARA_NET_DIR="$work/net"
 
-dotnet test GalvaRa.sln
+# -m:1 runs the test projects one after another: they share the display and its clipboard.
+dotnet test GalvaRa.sln -m:1
