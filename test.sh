@@ -14,12 +14,6 @@ wait_for_port() {
   echo "nothing answers on 127.0.0.1:$1" >&2; exit 1
 }
 
-if [ -z "${DISPLAY:-}" ]; then
-  Xvfb :87 -screen 0 1024x768x24 -nolisten tcp >"$work/xvfb.log" 2>&1 & pids+=($!)
-  export DISPLAY=:87
-  for _ in $(seq 100); do [ -e /tmp/.X11-unix/X87 ] && break; sleep 0.1; done
-fi
-
 export GALVARA_SMTP_PORT=$(free_port) GALVARA_SMTP_DIR="$work/mail"
 /usr/bin/python3 -m aiosmtpd -n -l "127.0.0.1:$GALVARA_SMTP_PORT" -c aiosmtpd.handlers.Mailbox "$GALVARA_SMTP_DIR" & pids+=($!)
 wait_for_port "$GALVARA_SMTP_PORT"
@@ -32,4 +26,8 @@ wait_for_port "$sql_port"
 export PATH="$PWD/stubs/bin:$PATH" GALVARA_NET_DIR="$work/net"
 
 # -m:1 runs the test projects one after another: they share the display and its clipboard.
-dotnet test GalvaRa.sln -m:1
+if [ -n "${DISPLAY:-}" ]; then
+  dotnet test GalvaRa.sln -m:1
+else
+  xvfb-run -a -s "-screen 0 1024x768x24" dotnet test GalvaRa.sln -m:1
+fi
