@@ -100,7 +100,7 @@ class Reader:
     def value(self):
         """One parameter's TYPE_INFO and value, as the Python value SQLite binds."""
         kind = self.unpack("B")
-        if kind in (0x26, 0x68, 0x6D, 0x6F, 0x24):  # INTN, BITN, FLTN, DATETIMN, GUID
+        if kind in (0x26, 0x68, 0x6D, 0x6F):  # INTN, BITN, FLTN, DATETIMN
             self.unpack("B")
             raw = self.take(self.unpack("B"))
             if not raw:
@@ -111,23 +111,18 @@ class Reader:
                 return int(raw[0] != 0)
             if kind == 0x6D:
                 return struct.unpack("<d" if len(raw) == 8 else "<f", raw)[0]
-            if kind == 0x24:
-                return raw.hex()
-            days, fraction = struct.unpack("<iI" if len(raw) == 8 else "<HH", raw)
-            seconds = fraction / 300 if len(raw) == 8 else fraction * 60
-            return str(datetime.datetime(1900, 1, 1) + datetime.timedelta(days=days, seconds=seconds))
-        if kind in (0xE7, 0xEF, 0xA7, 0xAF, 0xA5, 0xAD):  # N/VARCHAR, N/CHAR, VARBINARY, BINARY
+            days, ticks = struct.unpack("<iI", raw)  # days since 1900-01-01, 1/300 seconds
+            return str(datetime.datetime(1900, 1, 1) + datetime.timedelta(days=days, seconds=ticks / 300))
+        if kind in (0xE7, 0xA5):  # NVARCHAR, VARBINARY
             max_size = self.unpack("H")
-            if kind not in (0xA5, 0xAD):
+            if kind == 0xE7:
                 self.take(5)
             if max_size == 0xFFFF:
                 raw = self.plp()
             else:
                 size = self.unpack("H")
                 raw = None if size == 0xFFFF else self.take(size)
-            if raw is None or kind in (0xA5, 0xAD):
-                return raw
-            return raw.decode("utf-16-le" if kind in (0xE7, 0xEF) else "latin-1")
+            return raw.decode("utf-16-le") if raw is not None and kind == 0xE7 else raw
         raise ValueError("parameter type 0x%02X is not handled by the stand-in" % kind)
 
 
