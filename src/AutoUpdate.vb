@@ -66,7 +66,7 @@ Namespace GalvaRa
           If Not String.IsNullOrWhiteSpace(sInstallFileVer) Then
             Dim verInstallerVersion As Version = New Version(sInstallFileVer)
 
-            If verInstallerVersion <> Me.AssemblyVersion Then
+            If verInstallerVersion > Me.AssemblyVersion Then
               File.Move(LocalInstallerPath, LocalRunningInstallerPath)
 
               Process.Start(LocalRunningInstallerPath, "/silent")

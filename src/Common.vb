@@ -90,7 +90,8 @@ Public Class Common
             End If
         Next
 
-        Return String.Join(".", as_Versions).TrimEnd(".").TrimStart("0").Replace("'", "")
+        ' Leading zeros of the first part go, but not its last digit, so "0.5" stays "0.5".
+        Return Regex.Replace(String.Join(".", as_Versions).TrimEnd("."), "^0+(?=\d)", "").Replace("'", "")
     End Function
 
 #Region "String Checking"
@@ -120,12 +121,12 @@ Public Class Common
                 If bIgnoreCommonWords = True AndAlso New String() {"of", "the", "and", "or"}.Contains(s) = True Then
                     sList &= " " & s.ToLower
                 Else
-                    sList &= " " & s.First.ToString.ToUpper & s.Substring(1).ToLower
+                    sList &= " " & Left(s, 1).ToUpper & Mid(s, 2).ToLower
                 End If
             Next
             Return sList.Substring(1)
         Else
-            Return sValue.First.ToString.ToUpper & sValue.Substring(1).ToLower
+            Return Left(sValue, 1).ToUpper & Mid(sValue, 2).ToLower
         End If
     End Function
 
@@ -164,13 +165,13 @@ Public Class Common
 
         For Each sHeader In rxPattern.GetGroupNames
             ' Numbered groups, including the whole-match group 0, are skipped, so only named
-            ' groups become columns.
+            ' groups become columns. A pattern without any gives an empty string.
             If IsNumeric(sHeader) = False Then
                 sbResults.Append("""" & sHeader.Replace("""", """""") & """,")
             End If
         Next
 
-        sbResults.Remove(sbResults.Length - 1, 1)
+        If sbResults.Length > 0 Then sbResults.Remove(sbResults.Length - 1, 1)
         sbResults.AppendLine()
 
 
@@ -181,7 +182,7 @@ Public Class Common
                     sbResults.Append("""" & mcRegChinePhone.Groups(sGroupName).Value.Replace("""", """""") & """,")
                 End If
             Next
-            sbResults.Remove(sbResults.Length - 1, 1)
+            If sbResults(sbResults.Length - 1) = ","c Then sbResults.Remove(sbResults.Length - 1, 1)
             sbResults.AppendLine()
         Next
 
@@ -207,7 +208,7 @@ Public Class Common
                 sReturn &= sValue
             Next
         Else
-            Dim sb As New Text.StringBuilder(sValue.Length * iTimes)
+            Dim sb As New Text.StringBuilder(sValue.Length * Math.Max(iTimes, 0))
             For x = 1 To iTimes
                 sb.Append(sValue)
             Next
@@ -272,7 +273,7 @@ Public Class Common
     End Function
 
     Public Shared Function GetAssemblyPath() As String
-        Return Directory.GetCurrentDirectory()
+        Return Path.GetDirectoryName(Assembly.GetEntryAssembly().Location)
     End Function
 
     Public Shared Function GetAssemblyName(Optional ByVal bIncludeExtension As Boolean = True) As String
@@ -533,10 +534,8 @@ Public Class Common
 
         Finally
             If oProcess IsNot Nothing Then
-                If bWaitForExit = True Then
-                    oProcess.Dispose()
-                    oProcess = Nothing
-                End If
+                oProcess.Dispose()
+                oProcess = Nothing
             End If
         End Try
 
@@ -643,22 +642,25 @@ Public Class Common
     Public Shared Sub HandleKey(ByRef e As KeyEventArgs, ByVal eHandleType As enuHandleKeyType, Optional bAllowedControlOperations As Boolean = True)
         Dim sAllowedChars As String = String.Empty
         Dim sAllowedControlCodes As String = "CXVA" ' Copy, Cut, Paste, Select All
-        Dim oAllowedKeys As Keys() = {Keys.Back, Keys.Delete, Keys.Left, Keys.Right, Keys.Home, Keys.End, Keys.Enter, Keys.NumPad0, Keys.NumPad1, Keys.NumPad2, Keys.NumPad3, Keys.NumPad4, Keys.NumPad5, Keys.NumPad6, Keys.NumPad7, Keys.NumPad8, Keys.NumPad9, Keys.ControlKey}
+        Dim oAllowedKeys As Keys() = {Keys.Back, Keys.Delete, Keys.Left, Keys.Right, Keys.Home, Keys.End, Keys.Enter, Keys.ControlKey}
 
         If eHandleType = enuHandleKeyType.NumericOnly OrElse eHandleType = enuHandleKeyType.AlphaNumericOnly Then
             sAllowedChars &= "0123456789"
+            oAllowedKeys = oAllowedKeys.Concat({Keys.NumPad0, Keys.NumPad1, Keys.NumPad2, Keys.NumPad3, Keys.NumPad4, Keys.NumPad5, Keys.NumPad6, Keys.NumPad7, Keys.NumPad8, Keys.NumPad9}).ToArray
         End If
 
+        ' Letter keys have the codes of the capitals whatever the case typed; the codes of the
+        ' small letters are those of keypad and function keys.
         If eHandleType = enuHandleKeyType.AlphaOnly OrElse eHandleType = enuHandleKeyType.AlphaNumericOnly Then
-            sAllowedChars &= "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ"
+            sAllowedChars &= "ABCDEFGHIJKLMNOPQRSTUVWXYZ"
         End If
 
         ' Letter key codes equal uppercase character codes, so Chr(e.KeyCode) can be matched
         ' against "CXVA".
         If e.Control = True AndAlso bAllowedControlOperations = True AndAlso (sAllowedControlCodes.Contains(Chr(e.KeyCode)) OrElse e.KeyCode = Keys.ControlKey) Then
             ' Do nothing
-        ElseIf sAllowedChars.Contains(Chr(e.KeyValue)) = True OrElse Array.IndexOf(oAllowedKeys, e.KeyCode) <> -1 Then
-            ' Allowed character or key
+        ElseIf (sAllowedChars.Contains(Chr(e.KeyCode)) = True AndAlso Not (e.Shift AndAlso Char.IsDigit(Chr(e.KeyCode)))) OrElse Array.IndexOf(oAllowedKeys, e.KeyCode) <> -1 Then
+            ' Allowed character or key; Shift turns a digit key into a symbol such as "!"
         Else
             ' Suppressing the key press stops the character reaching the control; this only has
             ' effect when called from a KeyDown handler.

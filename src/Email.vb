@@ -61,6 +61,10 @@ Namespace GalvaRa
         ''' thread.
         ''' </summary>
         Private Shared mtmrRestartBatch As New System.Timers.Timer
+        ''' <summary>
+        ''' Guards the queue and the running flag, which callers and the restart timer share.
+        ''' </summary>
+        Private Shared ReadOnly mobjBatchLock As New Object
 #End Region
 
 #Region "Properties"
@@ -259,8 +263,8 @@ Namespace GalvaRa
             Get
                 ' RetryCount + 2 attempts are made, with a one-minute wait after each of the first
                 ' RetryCount + 1 failures. A value of 30 gives up to 32 attempts and 31 waits; 0
-                ' gives 2 attempts. Failures whose message is the "message is being sent" error or
-                ' the 5.7.1 relay refusal do not count toward the limit.
+                ' gives 2 attempts. Failures whose message is the "message is being sent" error do
+                ' not count toward the limit.
                 Return mbteRetryCount
             End Get
 
@@ -445,7 +449,9 @@ Namespace GalvaRa
         Public Shared Sub AddEmailToBatch(ByRef objMail As MailMessage)
             ' The message is appended to the shared queue. Sending starts here only when no batch
             ' is already running.
-            mlstStaticEmailBatch.Add(objMail)
+            SyncLock mobjBatchLock
+                mlstStaticEmailBatch.Add(objMail)
+            End SyncLock
             If Not mbStaticRunningBatch Then SendBatch()
         End Sub
 
@@ -459,11 +465,17 @@ Namespace GalvaRa
 
             Dim objMail As MailMessage = Nothing
             Dim bMailSuccessful As Boolean = False
+            Dim bStartBatch As Boolean = False
 
             Thread.Sleep(100)
 
-            If Not mbStaticRunningBatch Then
+            ' The flag is checked and set in one step, so only one caller runs the batch.
+            SyncLock mobjBatchLock
+                bStartBatch = Not mbStaticRunningBatch
                 mbStaticRunningBatch = True
+            End SyncLock
+
+            If bStartBatch Then
 
                 ' Always takes item 0, so messages go out in the order they were queued.
                 Do Until mlstStaticEmailBatch.Count = 0
@@ -476,8 +488,7 @@ Namespace GalvaRa
                         bMailSuccessful = True
                     Catch ex As Exception When bteRetries <= mbteStaticRetryCount
                         ' Retry the send (but only if the exception was not a nested system-initiated error
-                        If (Not ex.Message.Contains("This operation cannot be performed while a message is being sent.")) AndAlso _
-                           Not ex.Message.Contains("Mailbox unavailable. The server response was: 5.7.1 Unable to relay") Then bteRetries += 1
+                        If Not ex.Message.Contains("This operation cannot be performed while a message is being sent.") Then bteRetries += 1
 
                         ' The minute's wait blocks whichever thread is running the batch,
                         ' including a caller of StaticSendEmail.
@@ -505,7 +516,9 @@ Namespace GalvaRa
                         If bMailSuccessful AndAlso objMail IsNot Nothing Then
                             bteRetries = 0
 
-                            mlstStaticEmailBatch.Remove(objMail)
+                            SyncLock mobjBatchLock
+                                mlstStaticEmailBatch.Remove(objMail)
+                            End SyncLock
 
                             For Each objAttachment As Attachment In objMail.Attachments
                                 objAttachment.Dispose()
@@ -537,8 +550,11 @@ Namespace GalvaRa
                     SendBatch()
                 End If
             Finally
-                mtmrRestartBatch.Enabled = False
-                RemoveHandler mtmrRestartBatch.Elapsed, AddressOf mtmrRestartBatch_Elapsed
+                ' A batch that gave up again has re-armed the timer to retry, and keeps it.
+                If Not mtmrRestartBatch.Enabled Then
+                    mtmrRestartBatch.Enabled = False
+                    RemoveHandler mtmrRestartBatch.Elapsed, AddressOf mtmrRestartBatch_Elapsed
+                End If
             End Try
         End Sub
 #End Region
@@ -657,8 +673,7 @@ Namespace GalvaRa
                         bSuccess = True
                     Catch ex As Exception When bteRetries <= mbteRetryCount
                         ' Retry the send (but only if the exception was not a nested system-initiated error
-                        If (Not ex.Message.Contains("This operation cannot be performed while a message is being sent.")) AndAlso _
-                           Not ex.Message.Contains("Mailbox unavailable. The server response was: 5.7.1 Unable to relay") Then bteRetries += 1
+                        If Not ex.Message.Contains("This operation cannot be performed while a message is being sent.") Then bteRetries += 1
 
                         Thread.Sleep(60 * 1000)
                     Catch ex As Exception When bteRetries > mbteRetryCount
@@ -676,7 +691,7 @@ Namespace GalvaRa
                         objAttachment.Dispose()
                     Next
 
-                    If mlstResources.Count <> 0 Then
+                    If objEmail.AlternateViews.Count <> 0 Then
                         For Each objResource As LinkedResource In objEmail.AlternateViews(0).LinkedResources
                             objResource.Dispose()
                         Next

@@ -27,13 +27,13 @@ Public Class FileSys
     Public Shared Function GetPath(ByVal sFile As String) As String
         ' sFile must be absolute; a relative path makes New Uri throw. Any file path, folder or
         ' not, loses its last segment: "C:\My Files\a.txt" gives "C:\My Files" and "C:\Data" gives
-        ' "C:\". Unescaping restores spaces the Uri encoded as %20.
+        ' "C:\". LocalPath is unescaped, with spaces for %20, and keeps the server of a share.
         Dim objUri As New Uri(sFile)
 
         ' If the path is a file, get the directory part
         If objUri.IsFile Then objUri = New Uri(Path.GetDirectoryName(objUri.LocalPath))
 
-        Return Path.GetFullPath(Uri.UnescapeDataString(objUri.AbsolutePath))
+        Return Path.GetFullPath(objUri.LocalPath)
     End Function
 
     ''' <summary>

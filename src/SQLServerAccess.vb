@@ -40,7 +40,7 @@ Public Class SQLServerAccess
 
           If lstParameters IsNot Nothing Then
             For Each oItem As System.Data.SqlClient.SqlParameter In lstParameters
-              oCommand.Parameters.Add(New SqlParameter(oItem.ParameterName, oItem.Value))
+              oCommand.Parameters.Add(oItem)
             Next
           End If
 
@@ -68,6 +68,7 @@ Public Class SQLServerAccess
           End If
         Finally
           oConnect.Close()
+          oCommand.Parameters.Clear()
         End Try
       End Using
     End While
@@ -102,6 +103,7 @@ Public Class SQLServerAccess
 
           oConnect.Open()
 
+          dt.Clear()
           dt.Load(oCommand.ExecuteReader)
 
           With objList

@@ -82,6 +82,8 @@ namespace GalvaRa.CustomControls
                     }
                     else
                     {
+                        // The new minimum is held to the type's range, not to the old minimum
+                        msMinimumValue = string.Empty;
                         msMinimumValue = EnforceMinimumValue(Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(value));
                     }
                 }
@@ -112,6 +114,8 @@ namespace GalvaRa.CustomControls
                     }
                     else
                     {
+                        // The new maximum is held to the type's range, not to the old maximum
+                        msMaximumValue = string.Empty;
                         msMaximumValue = EnforceMaximumValue(Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(value));
                     }
                 }
@@ -161,7 +165,7 @@ namespace GalvaRa.CustomControls
                 if ((meNumericType == enuNumericType.Float && Convert.ToString(e.KeyChar) == "." && !Text.Contains(".")) ||
                     (mbCanBeNegative == true && Convert.ToString(e.KeyChar) == "-" && SelectionStart == 0 && !Text.Contains("-")))
                 {
-                    return;
+                    // An allowed decimal point or leading minus sign goes on to the base handler
                 }
                 else
                 {
@@ -184,6 +188,13 @@ namespace GalvaRa.CustomControls
                         if (Convert.ToString(cCharacter) == "-")
                         {
                             if (mbCanBeNegative == false || sClipboardText.StartsWith("-") == false || sClipboardText.Length <= 1 || sClipboardText.Substring(1).Contains("-"))
+                            {
+                                return;
+                            }
+                        }
+                        else if (meNumericType == enuNumericType.Float && Convert.ToString(cCharacter) == ".")
+                        {
+                            if (sClipboardText.Substring(sClipboardText.IndexOf(".") + 1).Contains("."))
                             {
                                 return;
                             }

@@ -55,6 +55,7 @@ Public Class CommonTests
         Assert.Equal(Common.enuVersionCompareResult.Unknown, Common.CompareVersions("1", "1.0"))
         Assert.Equal("1.2", Common.CleanVersion("1.2.0.0"))
         Assert.Equal("1.0.3", Common.CleanVersion("01.0.3'"))
+        Assert.Equal("0.5", Common.CleanVersion("0.5"))
     End Sub
 
     <Fact>
@@ -68,6 +69,8 @@ Public Class CommonTests
         Assert.Equal("Lord of the Rings", Common.ReturnMixedCase("lord of the rings", True))
         Assert.Equal("Lord Of The Rings", Common.ReturnMixedCase("lORD of the rings"))
         Assert.Equal("Hello", Common.ReturnMixedCase("hELLO"))
+        Assert.Equal("Lord  of the Rings", Common.ReturnMixedCase("lord  of the rings", True))
+        Assert.Equal("", Common.ReturnMixedCase(""))
         Assert.Equal("é", Common.NormalizeString("Ã©"))
         Assert.Equal("ababab", Common.RepeatString("ab", 3))
         Assert.Equal(60, Common.RepeatString("abcdef", 10).Length)
@@ -86,6 +89,7 @@ Public Class CommonTests
         Dim sCsv = Common.ConvertRegExToCSV("(?<key>\w+)=(?<value>[^;]*)", " a=1;B=say ""hi"" ")
         Assert.Equal("""key"",""value""" & vbCrLf & """a"",""1""" & vbCrLf & """B"",""say """"hi""""""", sCsv.Replace(vbLf, vbCrLf).Replace(vbCr & vbCrLf, vbCrLf))
         Assert.Equal("", Common.ConvertRegExToCSV("(?<key>\d+)", "none"))
+        Assert.Equal("", Common.ConvertRegExToCSV("\d+", "a1 b22"))
     End Sub
 
     <Fact>
@@ -115,7 +119,7 @@ Public Class CommonTests
         Dim ip = Net.IPAddress.Parse(Common.GetLocalIPv4())
         Assert.Equal(Net.Sockets.AddressFamily.InterNetwork, ip.AddressFamily)
         Assert.False(Net.IPAddress.IsLoopback(ip))
-        Assert.Equal(Directory.GetCurrentDirectory(), Common.GetAssemblyPath())
+        Assert.Equal(Path.GetDirectoryName(entry.Location), Common.GetAssemblyPath())
         Assert.Equal(Path.GetFileName(entry.Location), Common.GetAssemblyName())
         Assert.Equal(entry.GetName().Name, Common.GetAssemblyName(False))
         Assert.Equal(entry.GetName().Version, Common.GetAssemblyVersion())
@@ -163,8 +167,11 @@ Public Class CommonTests
                          End Function
         Assert.True(Suppressed(Keys.A, Common.enuHandleKeyType.NumericOnly, True))
         Assert.False(Suppressed(Keys.D5, Common.enuHandleKeyType.NumericOnly, True))
-        Assert.False(Suppressed(Keys.NumPad5, Common.enuHandleKeyType.AlphaOnly, True))
+        Assert.False(Suppressed(Keys.NumPad5, Common.enuHandleKeyType.NumericOnly, True))
+        Assert.True(Suppressed(Keys.NumPad5, Common.enuHandleKeyType.AlphaOnly, True))
         Assert.True(Suppressed(Keys.D5, Common.enuHandleKeyType.AlphaOnly, True))
+        Assert.True(Suppressed(Keys.D1 Or Keys.Shift, Common.enuHandleKeyType.NumericOnly, True))
+        Assert.False(Suppressed(Keys.A Or Keys.Shift, Common.enuHandleKeyType.AlphaOnly, True))
         Assert.False(Suppressed(Keys.A, Common.enuHandleKeyType.AlphaNumericOnly, True))
         Assert.False(Suppressed(Keys.C Or Keys.Control, Common.enuHandleKeyType.NumericOnly, True))
         Assert.False(Suppressed(Keys.Back, Common.enuHandleKeyType.AlphaOnly, False))

@@ -107,4 +107,48 @@ Public Class EmailTests
         Assert.Empty(Email.mlstStaticEmailBatch)
     End Sub
 
+    <Fact>
+    Public Sub StaticSendsFromTwoThreadsAtOnceAllGoOutOnce()
+        Email.msStaticEmailServer = "127.0.0.1"
+        Email.miStaticEmailServerPort = miPort
+        For i = 1 To 40
+            Dim oBarrier As New Threading.Barrier(2)
+            Task.WaitAll({"A", "B"}.Select(Function(s) Task.Factory.StartNew(Sub()
+                                                                                oBarrier.SignalAndWait()
+                                                                                Email.StaticSendEmail("Static", "a@x.example", s & " " & msTag, "x")
+                                                                            End Sub, TaskCreationOptions.LongRunning)).ToArray())
+        Next
+        Received(80)
+    End Sub
+
+    <Fact>
+    Public Sub AQueueThatGivesUpTwiceIsTriedAgain()
+        ' Nothing answers on the port at first: the batch gives up after a minute, and so does its
+        ' restart 15 seconds later. The port then leads to the SMTP server for the next restart.
+        Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oListener.Start()
+        Dim iPort = CType(oListener.LocalEndpoint, Net.IPEndPoint).Port
+        oListener.Stop()
+        Email.msStaticEmailServer = "127.0.0.1"
+        Email.miStaticEmailServerPort = iPort
+        Email.mbteStaticRetryCount = 0
+        Try
+            Assert.ThrowsAny(Of Exception)(Sub() Email.StaticSendEmail("Static", "a@x.example", "Retried " & msTag, "x"))
+            Threading.Thread.Sleep(80 * 1000)
+            oListener = New Net.Sockets.TcpListener(Net.IPAddress.Loopback, iPort)
+            oListener.Start()
+            Dim oAccept = oListener.AcceptTcpClientAsync()
+            Assert.True(oAccept.Wait(30 * 1000), "The queue was not tried again.")
+            Using oIn = oAccept.Result, oOut As New Net.Sockets.TcpClient("127.0.0.1", miPort)
+                oIn.GetStream().CopyToAsync(oOut.GetStream())
+                oOut.GetStream().CopyTo(oIn.GetStream())
+            End Using
+            Received(1)
+            Assert.Empty(Email.mlstStaticEmailBatch)
+        Finally
+            oListener.Stop()
+            Email.mbteStaticRetryCount = 30
+        End Try
+    End Sub
+
 End Class

@@ -50,7 +50,8 @@ End Class
 ''' <summary>
 ''' xunit.runner.json runs the tests in the test host's own AppDomain, where the entry assembly is
 ''' testhost.net48.exe (in a separate AppDomain it would be Nothing). AutoUpdate works beside the
-''' current directory, so each test runs in a folder of its own.
+''' entry assembly whatever the current directory, which each test moves to a folder of its own;
+''' the files a test leaves beside the test host are removed after it.
 ''' </summary>
 Public Class UpdateTests
     Implements IDisposable
@@ -58,7 +59,9 @@ Public Class UpdateTests
     Private ReadOnly msOldFolder As String = Directory.GetCurrentDirectory()
     Private ReadOnly msFolder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "galvara-update-" & Guid.NewGuid().ToString("N"))).FullName
     Private ReadOnly msInstaller As String = Path.Combine(Path.GetDirectoryName(GetType(UpdateTests).Assembly.Location), "Installer.exe")
-    Private ReadOnly msLocalInstaller As String = Path.Combine(msFolder, Common.GetAssemblyName(False) & "_install.exe")
+    Private ReadOnly msAppFolder As String = Path.GetDirectoryName(Reflection.Assembly.GetEntryAssembly().Location)
+    Private ReadOnly msLocalInstaller As String = Path.Combine(msAppFolder, Common.GetAssemblyName(False) & "_install.exe")
+    Private ReadOnly msRunning As String = Path.Combine(msAppFolder, Common.GetAssemblyName(False) & "_install_running.exe")
     Private ReadOnly moServer As New LocalWebServer
 
     Public Sub New()
@@ -69,6 +72,9 @@ Public Class UpdateTests
         moServer.Dispose()
         Directory.SetCurrentDirectory(msOldFolder)
         Directory.Delete(msFolder, True)
+        For Each sFile In {msLocalInstaller, msRunning, msRunning & ".args"}
+            File.Delete(sFile)
+        Next
     End Sub
 
     Private Function CheckAgainst(ByVal sServerVersion As String) As Boolean
@@ -98,7 +104,6 @@ Public Class UpdateTests
 
     <Fact>
     Public Sub InstallUpdateStartsANewInstallerAndDeletesACurrentOne()
-        Dim sRunning = Path.Combine(msFolder, Common.GetAssemblyName(False) & "_install_running.exe")
         File.Copy(msInstaller, msLocalInstaller)
         Assert.False(New AutoUpdate("myapp") With {.AssemblyVersion = New Version(2, 0, 0, 0)}.InstallUpdate())
         Assert.False(File.Exists(msLocalInstaller))
@@ -107,11 +112,11 @@ Public Class UpdateTests
         Assert.True(New AutoUpdate("myapp") With {.AssemblyVersion = New Version(1, 0, 0, 0)}.InstallUpdate())
         Assert.False(File.Exists(msLocalInstaller))
         For i = 1 To 100
-            If File.Exists(sRunning & ".args") Then Exit For
+            If File.Exists(msRunning & ".args") Then Exit For
             Threading.Thread.Sleep(100)
         Next
         Threading.Thread.Sleep(100)
-        Assert.Equal("/silent", File.ReadAllText(sRunning & ".args"))
+        Assert.Equal("/silent", File.ReadAllText(msRunning & ".args"))
     End Sub
 
     <Fact>

@@ -96,6 +96,10 @@ public class NumericTextBoxTests
         box = new Box { MinimumValue = "10" };
         box.MaximumValue = "3";
         Assert.Equal("10", box.MaximumValue);
+        box.MaximumValue = "20";
+        Assert.Equal("20", box.MaximumValue);
+        box.MinimumValue = "5";
+        Assert.Equal("5", box.MinimumValue);
         box.MaximumValue = " ";
         Assert.Equal("", box.MaximumValue);
     }
@@ -120,5 +124,10 @@ public class NumericTextBoxTests
         Clipboard.SetText("-3");
         box.SendPaste();
         Assert.Equal("-3", box.Text);
+
+        box = new Box { NumericType = NumericTextBox.enuNumericType.Float };
+        Clipboard.SetText("2.5");
+        box.SendPaste();
+        Assert.Equal("2.5", box.Text);
     }
 }
