@@ -150,7 +150,7 @@ Public Class Common
     End Function
 #End Region
 
-#Region ""
+#Region "Regular Expressions"
 
     Public Shared Function ConvertRegExToCSV(ByVal sPattern As String, ByVal sInput As String) As String
         ' A pattern running longer than five seconds throws RegexMatchTimeoutException.
@@ -175,11 +175,11 @@ Public Class Common
         sbResults.AppendLine()
 
 
-        For Each mcRegChinePhone As Match In rxPattern.Matches(sInput.Trim)
+        For Each objMatch As Match In rxPattern.Matches(sInput.Trim)
             For Each sGroupName As String In rxPattern.GetGroupNames
                 If IsNumeric(sGroupName) = False Then
                     ' Embedded quotes are doubled so each value stays inside one CSV field.
-                    sbResults.Append("""" & mcRegChinePhone.Groups(sGroupName).Value.Replace("""", """""") & """,")
+                    sbResults.Append("""" & objMatch.Groups(sGroupName).Value.Replace("""", """""") & """,")
                 End If
             Next
             If sbResults(sbResults.Length - 1) = ","c Then sbResults.Remove(sbResults.Length - 1, 1)
@@ -244,10 +244,10 @@ Public Class Common
     End Function
 
     Public Shared Function IsPrivateIP(sValue As String) As Boolean
-        Dim fips As New Regex("^(?:10|127|172\.(?:1[6-9]|2[0-9]|3[01])|192\.168)\..*")
+        Dim privateIP As New Regex("^(?:10|127|172\.(?:1[6-9]|2[0-9]|3[01])|192\.168)\..*")
         ' IsIP runs first because this pattern alone would accept "10.999"; 169.254 addresses are
         ' not counted as private.
-        Return IsIP(sValue) AndAlso fips.IsMatch(sValue)
+        Return IsIP(sValue) AndAlso privateIP.IsMatch(sValue)
     End Function
 
     Public Shared Function IsPublicIP(sValue As String) As Boolean

@@ -38,15 +38,15 @@ Public Class CustomWebClient
     ''' <returns></returns>
     Protected Overrides Function GetWebRequest(address As Uri) As WebRequest
 
-        Dim requestProxy = MyBase.GetWebRequest(address)
+        Dim objRequest = MyBase.GetWebRequest(address)
 
         ' this is the only way to prevent an overnight totally hung server request
-        requestProxy.Timeout = CInt(TimeSpan.FromSeconds(miTimeoutSeconds).TotalMilliseconds)
+        objRequest.Timeout = CInt(TimeSpan.FromSeconds(miTimeoutSeconds).TotalMilliseconds)
         ' Timeout bounds the wait for the response and ReadWriteTimeout bounds each stream read or
         ' write; the cast needs an http or https address.
-        CType(requestProxy, HttpWebRequest).ReadWriteTimeout = CInt(TimeSpan.FromSeconds(miTimeoutSeconds).TotalMilliseconds)
+        CType(objRequest, HttpWebRequest).ReadWriteTimeout = CInt(TimeSpan.FromSeconds(miTimeoutSeconds).TotalMilliseconds)
 
-        Return requestProxy
+        Return objRequest
 
     End Function
 

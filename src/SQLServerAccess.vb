@@ -21,14 +21,14 @@ Public Class SQLServerAccess
 
     Dim oResult As Object = Nothing
 
-    Dim iTriesLeft As Int16 = 0
+    Dim iTries As Int16 = 0
 
     While True
 
       Using oConnect As New SqlConnection(sConnectionString),
             oCommand As New SqlCommand(sStoredProc, oConnect)
         Try
-          iTriesLeft += 1
+          iTries += 1
 
           oCommand.CommandType = eCommandType
 
@@ -61,7 +61,7 @@ Public Class SQLServerAccess
 
           Exit While
         Catch ex As Exception
-          If iTriesLeft < 10 Then
+          If iTries < 10 Then
             Threading.Thread.Sleep(100)
           Else
             Throw ex
