@@ -2,11 +2,11 @@ Namespace GalvaRa
 Public Class Checksum
 
     ''' <summary>
-    ''' implements (using MAUI CRC lookup table, which is a rare custom implementation):
-    ''' Block CRC32 = 0xffffffff ^ 0xffffffff
+    ''' implements the standard CRC-32 with a lookup table:
+    ''' CRC32 = 0xffffffff
     ''' For each byte in the file
-    ''' Block CRC32 = (Block CRC32 SHIFTED RIGHT BY 8 BITS) ^ MAUI_CRC_TABLE_VALUE( 0xff LOGICAL AND (Block CRC32 ^ l_Char) )
-    ''' Block CRC32 = Block CRC32 XOR 0xffffffff
+    ''' CRC32 = (CRC32 SHIFTED RIGHT BY 8 BITS) ^ CRC32_TABLE_VALUE( 0xff LOGICAL AND (CRC32 ^ byte) )
+    ''' CRC32 = CRC32 XOR 0xffffffff
     ''' </summary>
     ''' <param name="bytes"></param>
     ''' <returns></returns>
@@ -31,7 +31,7 @@ Public Class Checksum
         Dim uiCRC As UInt32 = 0
         ReDim mauiCRC32Table(255)
 
-        For uiIndex As UInt32 = 0 To CType(mauiCRC32Table.Length - 1UI, UInt32)
+        For uiIndex As UInt32 = 0 To mauiCRC32Table.Length - 1
 
             uiCRC = uiIndex
             For uiInnerIndex As Integer = 8 To 1 Step -1
@@ -44,7 +44,7 @@ Public Class Checksum
 
             Next
 
-            mauiCRC32Table(CType(uiIndex, Integer)) = uiCRC
+            mauiCRC32Table(uiIndex) = uiCRC
 
         Next
 

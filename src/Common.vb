@@ -31,7 +31,7 @@ Public Class Common
     Public Shared Sub SetBrowserEmulation(ByVal eBrowserEmulation As enuWebBrowserControlEmulation)
         ' The per-user value applies to WebBrowser controls in any process with this executable
         ' name and is read when a control is created, so call this first.
-        Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\Microsoft\Internet Explorer\Main\FeatureControl\FEATURE_BROWSER_EMULATION", System.Diagnostics.Process.GetCurrentProcess().ProcessName & ".exe", Integer.Parse(eBrowserEmulation), Microsoft.Win32.RegistryValueKind.DWord)
+        Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\Microsoft\Internet Explorer\Main\FeatureControl\FEATURE_BROWSER_EMULATION", System.Diagnostics.Process.GetCurrentProcess().ProcessName & ".exe", CInt(eBrowserEmulation), Microsoft.Win32.RegistryValueKind.DWord)
     End Sub
 
 #Region "Networking"
@@ -80,7 +80,6 @@ Public Class Common
 
     Public Shared Function CleanVersion(ByVal sValue As String) As String
         Dim as_Versions() As String = Split(sValue, ".")
-        Dim sResults As String = String.Empty
 
         For i = UBound(as_Versions) To 0 Step -1
             If IsNumeric(as_Versions(i)) = True AndAlso CInt(as_Versions(i)) = 0 Then
@@ -428,7 +427,7 @@ Public Class Common
         Try
             Using ms As New MemoryStream(Convert.FromBase64String(sBase64String))
                 ms.Position = 0
-                Return CType(binaryFormatter.Deserialize(ms), Object)
+                Return binaryFormatter.Deserialize(ms)
             End Using
         Catch ex As Exception
             Throw ex
