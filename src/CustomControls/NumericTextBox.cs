@@ -1,6 +1,8 @@
 using System;
 using System.ComponentModel;
 using System.Windows.Forms;
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
 
 namespace GalvaRa.CustomControls
 {
@@ -11,7 +13,7 @@ namespace GalvaRa.CustomControls
         private double mdblPreviousValue;
         private double mdblCurrentValue;
 
-        public NumericTextBox() : base()
+        public NumericTextBox()
         {
             mbCanBeNegative = false;
             meNumericType = enuNumericType.UInt32;
@@ -71,8 +73,8 @@ namespace GalvaRa.CustomControls
             }
             set
             {
-                value = value.ToString().Trim();
-                if (Microsoft.VisualBasic.Information.IsNumeric(value))
+                value = value.Trim();
+                if (Information.IsNumeric(value))
                 {
                     if (mbCanBeNegative == false && double.Parse(value) < 0d)
                     {
@@ -84,7 +86,7 @@ namespace GalvaRa.CustomControls
                     {
                         // The new minimum is held to the type's range, not to the old minimum
                         msMinimumValue = string.Empty;
-                        msMinimumValue = EnforceMinimumValue(Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(value));
+                        msMinimumValue = EnforceMinimumValue(Conversions.ToDouble(value));
                     }
                 }
                 else if (string.IsNullOrWhiteSpace(value))
@@ -105,10 +107,10 @@ namespace GalvaRa.CustomControls
             }
             set
             {
-                value = value.ToString().Trim();
-                if (Microsoft.VisualBasic.Information.IsNumeric(value))
+                value = value.Trim();
+                if (Information.IsNumeric(value))
                 {
-                    if (string.IsNullOrWhiteSpace(msMinimumValue) == false && Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(value) < Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(msMinimumValue))
+                    if (string.IsNullOrWhiteSpace(msMinimumValue) == false && Conversions.ToDouble(value) < Conversions.ToDouble(msMinimumValue))
                     {
                         msMaximumValue = msMinimumValue;
                     }
@@ -116,7 +118,7 @@ namespace GalvaRa.CustomControls
                     {
                         // The new maximum is held to the type's range, not to the old maximum
                         msMaximumValue = string.Empty;
-                        msMaximumValue = EnforceMaximumValue(Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(value));
+                        msMaximumValue = EnforceMaximumValue(Conversions.ToDouble(value));
                     }
                 }
                 else if (string.IsNullOrWhiteSpace(value))
@@ -133,8 +135,8 @@ namespace GalvaRa.CustomControls
             double dblNewValue = 0.0;
             if (double.TryParse(Text, out dblNewValue))
             {
-                dblNewValue = Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(EnforceMaximumValue(dblNewValue));
-                dblNewValue = Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(EnforceMinimumValue(dblNewValue));
+                dblNewValue = Conversions.ToDouble(EnforceMaximumValue(dblNewValue));
+                dblNewValue = Conversions.ToDouble(EnforceMinimumValue(dblNewValue));
                 if (dblNewValue != mdblCurrentValue)
                 {
                     if (ValueChanged != null)
@@ -145,14 +147,14 @@ namespace GalvaRa.CustomControls
                     mdblPreviousValue = mdblCurrentValue;
                     mdblCurrentValue = dblNewValue;
                 }
-                if (dblNewValue != Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(Text))
+                if (dblNewValue != Conversions.ToDouble(Text))
                 {
-                    Text = Microsoft.VisualBasic.CompilerServices.Conversions.ToString(dblNewValue);
+                    Text = Conversions.ToString(dblNewValue);
                 }
             }
             else
             {
-                Text = Microsoft.VisualBasic.CompilerServices.Conversions.ToString(mdblCurrentValue);
+                Text = Conversions.ToString(mdblCurrentValue);
             }
 
             base.OnTextChanged(e);
@@ -162,8 +164,8 @@ namespace GalvaRa.CustomControls
         {
             if (char.IsDigit(e.KeyChar) == false && char.IsControl(e.KeyChar) == false)
             {
-                if ((meNumericType == enuNumericType.Float && Convert.ToString(e.KeyChar) == "." && !Text.Contains(".")) ||
-                    (mbCanBeNegative == true && Convert.ToString(e.KeyChar) == "-" && SelectionStart == 0 && !Text.Contains("-")))
+                if ((meNumericType == enuNumericType.Float && e.KeyChar == '.' && !Text.Contains(".")) ||
+                    (mbCanBeNegative == true && e.KeyChar == '-' && SelectionStart == 0 && !Text.Contains("-")))
                 {
                     // An allowed decimal point or leading minus sign goes on to the base handler
                 }
@@ -185,14 +187,14 @@ namespace GalvaRa.CustomControls
                     string sClipboardText = Clipboard.GetText().Trim();
                     foreach (char cCharacter in sClipboardText)
                     {
-                        if (Convert.ToString(cCharacter) == "-")
+                        if (cCharacter == '-')
                         {
                             if (mbCanBeNegative == false || sClipboardText.StartsWith("-") == false || sClipboardText.Length <= 1 || sClipboardText.Substring(1).Contains("-"))
                             {
                                 return;
                             }
                         }
-                        else if (meNumericType == enuNumericType.Float && Convert.ToString(cCharacter) == ".")
+                        else if (meNumericType == enuNumericType.Float && cCharacter == '.')
                         {
                             if (sClipboardText.Substring(sClipboardText.IndexOf(".") + 1).Contains("."))
                             {
@@ -212,12 +214,11 @@ namespace GalvaRa.CustomControls
 
         private string EnforceMaximumValue(double dblValue)
         {
-            string EnforceMaximumValueRet = default;
             double dblMaximumValue = 0.0;
 
             if (string.IsNullOrWhiteSpace(msMaximumValue) == false)
             {
-                dblMaximumValue = Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(msMaximumValue);
+                dblMaximumValue = Conversions.ToDouble(msMaximumValue);
             }
             else
             {
@@ -248,24 +249,21 @@ namespace GalvaRa.CustomControls
 
             if (dblValue > dblMaximumValue)
             {
-                EnforceMaximumValueRet = Microsoft.VisualBasic.CompilerServices.Conversions.ToString(dblMaximumValue);
+                return Conversions.ToString(dblMaximumValue);
             }
             else
             {
-                EnforceMaximumValueRet = Microsoft.VisualBasic.CompilerServices.Conversions.ToString(dblValue);
+                return Conversions.ToString(dblValue);
             }
-
-            return EnforceMaximumValueRet;
         }
 
         private string EnforceMinimumValue(double dblValue)
         {
-            string EnforceMinimumValueRet = default;
             double dblMinimumValue = 0.0;
 
             if (string.IsNullOrWhiteSpace(msMinimumValue) == false)
             {
-                dblMinimumValue = Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(msMinimumValue);
+                dblMinimumValue = Conversions.ToDouble(msMinimumValue);
             }
             else
             {
@@ -296,14 +294,12 @@ namespace GalvaRa.CustomControls
 
             if (dblValue < dblMinimumValue)
             {
-                EnforceMinimumValueRet = Microsoft.VisualBasic.CompilerServices.Conversions.ToString(dblMinimumValue);
+                return Conversions.ToString(dblMinimumValue);
             }
             else
             {
-                EnforceMinimumValueRet = Microsoft.VisualBasic.CompilerServices.Conversions.ToString(dblValue);
+                return Conversions.ToString(dblValue);
             }
-
-            return EnforceMinimumValueRet;
         }
     }
 }
